@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" MaintainScrollPositionOnPostback="false" CodeFile="yubikey.aspx.vb" ViewStateEncryptionMode="Always"  Inherits="logins_yubikey" Debug="true"%>
+<%@ Page Language="vb" AutoEventWireup="false" MaintainScrollPositionOnPostback="false" CodeBehind="yubikey.aspx.vb" ViewStateEncryptionMode="Always"  Inherits="logins_yubikey" Debug="true"%>
 <%@ Import Namespace="System.Web.Optimization" %>
 
 <!DOCTYPE html>

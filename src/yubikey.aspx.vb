@@ -559,7 +559,7 @@ Partial Class logins_yubikey
         If Counter = 6 Then
             StatusLabel.Text = "Status: Awaiting Login"
             StatusLabel.ForeColor = System.Drawing.Color.FromArgb(119, 119, 119)
-            Timer2.Enabled = False
+            Timer1.Enabled = False
         End If
 
     End Sub

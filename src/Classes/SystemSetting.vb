@@ -1,0 +1,26 @@
+Namespace Passwordstate
+
+    Public Class SystemSetting
+
+        Public Shared Sub QuerySystemSettings()
+            Dim settings As Data.DataRow = Store.Settings()
+            Dim session As SessionState.HttpSessionState = HttpContext.Current.Session
+            For Each name As String In {"BuildNo", "AuthenticateUsingOption", "BackgroundFileName", "TOTPMaxClockDrift", "HOTPLookAheadWindowSize"}
+                session(name) = settings(name).ToString()
+            Next
+            session("BruteForceAttempts") = CInt(settings("BruteForceAttempts"))
+        End Sub
+
+        ''' <summary>
+        ''' Sends the user to the maintenance page while the settings have maintenance mode on; an
+        ''' administration page passes True and stays open.
+        ''' </summary>
+        Public Shared Sub CheckMaintenanceModeStatus(ByVal AdminPage As Boolean)
+            If CBool(Store.Settings()("MaintenanceMode")) AndAlso Not AdminPage Then
+                HttpContext.Current.Response.Redirect("/error/maintenancemode.aspx", True)
+            End If
+        End Sub
+
+    End Class
+
+End Namespace
