@@ -13,7 +13,7 @@ Public Class YubikeyPageTests
         SetValue("DialogLogoFileName", "company.png")
         SetValue("BackgroundFileName", "wall.jpg")
         Dim html As String = New Site("totp").Open()
-        Assert.Contains("<title>" & vbCrLf & vbTab & "Sign In" & vbCrLf & "</title>", html.Replace(vbLf, vbCrLf).Replace(vbCr & vbCrLf, vbCrLf))
+        Assert.Matches("<title>\s*Sign In\s*</title>", html)
         Assert.Contains("<span id=""DialogTitleLabel"">Sign In - YubiKey</span>", html)
         Assert.Contains("src=""/images/logos/company.png""", html)
         Assert.Contains("url('/images/logos/wall.jpg')", html)
