@@ -38,14 +38,8 @@ Namespace Telerik.Web.UI
     Public Class RadAjaxManager
         Inherits Control
 
-        Private ReadOnly Settings As New List(Of AjaxSetting)
-
         <PersistenceMode(PersistenceMode.InnerProperty)>
-        Public ReadOnly Property AjaxSettings As List(Of AjaxSetting)
-            Get
-                Return Settings
-            End Get
-        End Property
+        Public ReadOnly Property AjaxSettings As New List(Of AjaxSetting)
 
         Public Property AsyncPostBackTimeout As Integer
 
@@ -56,7 +50,7 @@ Namespace Telerik.Web.UI
 
         Private Sub WrapUpdatedControls(ByVal sender As Object, ByVal e As EventArgs)
             Dim panels As New Dictionary(Of String, UpdatePanel)
-            For Each setting As AjaxSetting In Settings
+            For Each setting As AjaxSetting In AjaxSettings
                 For Each updated As AjaxUpdatedControl In setting.UpdatedControls
                     Dim panel As UpdatePanel = Nothing
                     If Not panels.TryGetValue(updated.ControlID, panel) Then
@@ -74,16 +68,10 @@ Namespace Telerik.Web.UI
 
     <ParseChildren(True)>
     Public Class AjaxSetting
-        Private ReadOnly Updated As New List(Of AjaxUpdatedControl)
-
         Public Property AjaxControlID As String
 
         <PersistenceMode(PersistenceMode.InnerProperty)>
-        Public ReadOnly Property UpdatedControls As List(Of AjaxUpdatedControl)
-            Get
-                Return Updated
-            End Get
-        End Property
+        Public ReadOnly Property UpdatedControls As New List(Of AjaxUpdatedControl)
     End Class
 
     Public Class AjaxUpdatedControl
