@@ -5,15 +5,8 @@ Namespace Passwordstate
         ''' <summary>Puts the sign-in page's settings and the user's YubiKey settings into the session.</summary>
         Public Shared Sub QueryUsersYubikeySettings(ByVal UserID As String)
             Dim data As Data.DataSet = Store.Read()
-            Dim session As SessionState.HttpSessionState = HttpContext.Current.Session
-            Dim settings As Data.DataRow = data.Tables("Settings").Rows(0)
-            For Each name As String In {"PageTitle", "DialogTitle", "DialogLogoFileName", "YubicoClientID", "YubicoSecretKey", "YubicoAPIUrl"}
-                session(name) = settings(name).ToString()
-            Next
-            Dim user As Data.DataRow = Store.User(data, UserID)
-            For Each name As String In {"YubiType", "YubiTOTPClockDrift", "YubiTOTPTimeStep", "YubiHOTPOTPDigits", "YubiHOTPUserCounter"}
-                session(name) = user(name).ToString()
-            Next
+            Store.ToSession(data.Tables("Settings").Rows(0), "PageTitle", "DialogTitle", "DialogLogoFileName", "YubicoClientID", "YubicoSecretKey", "YubicoAPIUrl")
+            Store.ToSession(Store.User(data, UserID), "YubiType", "YubiTOTPClockDrift", "YubiTOTPTimeStep", "YubiHOTPOTPDigits", "YubiHOTPUserCounter")
         End Sub
 
         ''' <summary>The user's secret key, or "" when there is none.</summary>

@@ -42,21 +42,25 @@ Namespace Passwordstate
             Change(Sub(data) User(data, UserID)(column) = value)
         End Sub
 
+        ''' <summary>Puts each named column of row into the session, as text.</summary>
+        Shared Sub ToSession(ByVal row As Data.DataRow, ByVal ParamArray names() As String)
+            For Each name As String In names
+                HttpContext.Current.Session(name) = row(name).ToString()
+            Next
+        End Sub
+
         ''' <summary>Adds a row of name, value pairs to table, with the time, adding what is missing.</summary>
         Shared Sub AddRow(ByVal table As String, ByVal ParamArray pairs() As String)
             Change(Sub(data)
                        If Not data.Tables.Contains(table) Then data.Tables.Add(table)
                        Dim rows As Data.DataTable = data.Tables(table)
-                       Dim values As New List(Of String)(pairs)
-                       values.InsertRange(0, {"Date", Common.GetCurrentDateTime().ToString("s")})
+                       Dim row As Data.DataRow = rows.Rows.Add()
+                       Dim values As New List(Of String)({"Date", Common.GetCurrentDateTime().ToString("s")})
+                       values.AddRange(pairs)
                        For i As Integer = 0 To values.Count - 1 Step 2
                            If Not rows.Columns.Contains(values(i)) Then rows.Columns.Add(values(i))
-                       Next
-                       Dim row As Data.DataRow = rows.NewRow()
-                       For i As Integer = 0 To values.Count - 1 Step 2
                            row(values(i)) = values(i + 1)
                        Next
-                       rows.Rows.Add(row)
                    End Sub)
         End Sub
 

@@ -4,11 +4,8 @@ Namespace Passwordstate
 
         Public Shared Sub QuerySystemSettings()
             Dim settings As Data.DataRow = Store.Settings()
-            Dim session As SessionState.HttpSessionState = HttpContext.Current.Session
-            For Each name As String In {"BuildNo", "AuthenticateUsingOption", "BackgroundFileName", "TOTPMaxClockDrift", "HOTPLookAheadWindowSize"}
-                session(name) = settings(name).ToString()
-            Next
-            session("BruteForceAttempts") = CInt(settings("BruteForceAttempts"))
+            Store.ToSession(settings, "BuildNo", "AuthenticateUsingOption", "BackgroundFileName", "TOTPMaxClockDrift", "HOTPLookAheadWindowSize")
+            HttpContext.Current.Session("BruteForceAttempts") = CInt(settings("BruteForceAttempts"))
         End Sub
 
         ''' <summary>
