@@ -16,10 +16,16 @@ Partial Class logins_yubikey
 
 
     ''' <summary>
-    ''' Shared, so there is one value for the whole application domain; every session's failures and
-    ''' timer ticks act on the same Counter.
+    ''' Kept in the session, so each user's failures and timer ticks act on their own Counter.
     ''' </summary>
-    Public Shared Counter As Integer = 0
+    Public Property Counter As Integer
+        Get
+            Return CInt(Session("Counter"))
+        End Get
+        Set(value As Integer)
+            Session("Counter") = value
+        End Set
+    End Property
 
 
 
@@ -243,46 +249,45 @@ Partial Class logins_yubikey
             Dim encodedSignature As String = Uri.EscapeDataString(DoSignature(message, apiKeyBytes))
             Dim requestUrl As String = YubicoAPIUrl & "?" & message & "&h=" & encodedSignature
 
-            Dim client As HttpClient = New HttpClient()
-            ' Result blocks the request thread until the reply arrives; a network failure surfaces
-            ' here as an AggregateException.
-            Dim httpResponse As HttpResponseMessage = client.GetAsync(requestUrl).Result
+            Using client As HttpClient = New HttpClient()
+                ' Result blocks the request thread until the reply arrives; a network failure surfaces
+                ' here as an AggregateException.
+                Using httpResponse As HttpResponseMessage = client.GetAsync(requestUrl).Result
 
-            Dim responseMessage As String = ""
-            ' Any status other than 200 counts as a wrong password and writes no debug entry.
-            If httpResponse.StatusCode = HttpStatusCode.OK Then
+                    Dim responseMessage As String = ""
+                    ' Any status other than 200 counts as a wrong password and writes no debug entry.
+                    If httpResponse.StatusCode = HttpStatusCode.OK Then
 
-                responseMessage = httpResponse.Content.ReadAsStringAsync().Result.ToString()
+                        responseMessage = httpResponse.Content.ReadAsStringAsync().Result.ToString()
 
-                Select Case True
-                    ' Select Case True takes the first case that holds. A reply with status=OK
-                    ' whose signature or echoed values fail the check drops to Case Else and is
-                    ' logged with its full text.
-                    Case responseMessage.ToLower.Contains("status=ok") AndAlso IsAuthenticResponse(responseMessage, apiKeyBytes, nonce, MyYubiKeyPassword)
-                        Successfull = True
-                    Case responseMessage.ToLower.Contains("status=bad_signature")
+                        Select Case True
+                            ' Select Case True takes the first case that holds. A reply with status=OK
+                            ' whose signature or echoed values fail the check drops to Case Else and is
+                            ' logged with its full text.
+                            Case responseMessage.ToLower.Contains("status=ok") AndAlso IsAuthenticResponse(responseMessage, apiKeyBytes, nonce, MyYubiKeyPassword)
+                                Successfull = True
+                            Case responseMessage.ToLower.Contains("status=bad_signature")
 
+                                Successfull = False
+                                ErrorInfo = "Login failed - Error = The HMAC signature verification failed."
+                                IPAddress = Common.GetIPAddress()
+                                Common.AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & ErrorInfo, "Error")
+
+                            Case Else
+
+                                Successfull = False
+                                ErrorInfo = "Login failed - Error = " & responseMessage
+                                IPAddress = Common.GetIPAddress()
+                                Common.AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & ErrorInfo, "Error")
+
+                        End Select
+
+                    Else
                         Successfull = False
-                        ErrorInfo = "Login failed - Error = The HMAC signature verification failed."
-                        IPAddress = Common.GetIPAddress()
-                        Common.AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & ErrorInfo, "Error")
-
-                    Case Else
-
-                        Successfull = False
-                        ErrorInfo = "Login failed - Error = " & responseMessage
-                        IPAddress = Common.GetIPAddress()
-                        Common.AddDebugInfoData("General Error", "Failed YubiKey Authentication attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = " & ErrorInfo, "Error")
-
-                End Select
-
-                httpResponse.Dispose()
-                client.Dispose()
-
-            Else
-                Successfull = False
-                ErrorInfo = "YubiKey Password is incorrect."
-            End If
+                        ErrorInfo = "YubiKey Password is incorrect."
+                    End If
+                End Using
+            End Using
 
         End If
 
@@ -494,8 +499,8 @@ Partial Class logins_yubikey
                     Successfull = True
                     successful = True
 
-                    ' Stores the counter value that matched.
-                    Authenticate.UpdateUsersYubikeyHOTPCounter(Session("UserID"), i.ToString())
+                    ' Stores the counter after the one that matched, so a used code is not accepted again.
+                    Authenticate.UpdateUsersYubikeyHOTPCounter(Session("UserID"), (i + 1).ToString())
                     Exit For
 
                 End If

@@ -54,10 +54,11 @@ Public Class YubikeyPageTests
     End Sub
 
     <Fact>
-    Public Sub HotpCodeSignsInWithinTheLookAheadWindowOnly()
+    Public Sub HotpCodeSignsInOnceWithinTheLookAheadWindowOnly()
         Assert.Equal("/", WebUtility.UrlDecode(New Site("hotp").SignIn(New Hotp(RfcSecret).ComputeHOTP(5))("pageRedirect|")))
-        Assert.Equal("5", GetValue("YubiHOTPUserCounter", "hotp"))
-        Dim reply = New Site("hotp").SignIn(New Hotp(RfcSecret).ComputeHOTP(16))
+        Assert.Equal("6", GetValue("YubiHOTPUserCounter", "hotp"))
+        Assert.Contains(Failed, New Site("hotp").SignIn(New Hotp(RfcSecret).ComputeHOTP(5))("updatePanel|StatusLabelPanel"))
+        Dim reply = New Site("hotp").SignIn(New Hotp(RfcSecret).ComputeHOTP(17))
         Assert.False(reply.ContainsKey("pageRedirect|"))
         Assert.Contains(Failed, reply("updatePanel|StatusLabelPanel"))
     End Sub
