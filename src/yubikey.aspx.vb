@@ -109,8 +109,7 @@ Partial Class logins_yubikey
 
     ''' <summary>
     ''' Every option except "23", this page's own flow, redirects and keeps the query string. "23"
-    ''' and unknown values fall through and the page loads. Passing 1 as endResponse converts to
-    ''' True.
+    ''' and unknown values fall through and the page loads.
     ''' </summary>
     Sub CheckCorrectAuthenticationPage()
 
@@ -153,34 +152,34 @@ Partial Class logins_yubikey
                 System.Web.HttpContext.Current.Response.Redirect("/logins/authanvil.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "13"
                 ' Duo Authentication Flow (using AD)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/duoad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/duoad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "14"
                 ' Duo Authentication Flow (without AD Authentication)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/duo.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/duo.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "15"
                 ' SafeNet Authentication Flow (using AD)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/safenetad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/safenetad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "16"
                 ' SafeNet Authentication Flow (without AD)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/safenet.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/safenet.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "17"
                 ' OneLogin OTP Authentication Flow
-                System.Web.HttpContext.Current.Response.Redirect("/logins/otpad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/otpad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "18"
                 ' OneLogin OTP Authentication Flow (without AD Authentication)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/otp.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/otp.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "19"
                 ' Local End User account
-                System.Web.HttpContext.Current.Response.Redirect("/default.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/default.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "20"
                 ' Radius Authentication Flow (using AD)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/radiusad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/radiusad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "21"
                 ' Radius Authentication Flow (without AD Authentication)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/radius.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/radius.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "22"
                 ' Yubikey Authentication Flow  (with AD Authentication)
-                System.Web.HttpContext.Current.Response.Redirect("/logins/yubikeyad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), 1)
+                System.Web.HttpContext.Current.Response.Redirect("/logins/yubikeyad.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString(), True)
             Case "23"
                 ' Yubikey Authentication Flow  (without AD Authentication)
 
