@@ -35,7 +35,7 @@ Partial Class logins_yubikey
         If Page.IsPostBack = False Then
 
             ' Session.Timeout is in minutes, so this is 24 hours.
-            Session.Timeout = "1440" ' Extend the session timeout so we don't lose the session variables  
+            Session.Timeout = 1440 ' Extend the session timeout so we don't lose the session variables  
 
             Dim litHeadString As String = Environment.NewLine
             litHeadString &= Common.ReturnCSSStyling()
@@ -102,7 +102,7 @@ Partial Class logins_yubikey
     Protected Sub LogonButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles LogonButton.Click
 
         Dim myScript As String = "clickLogonButton2();"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", myScript.ToString, True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", myScript, True)
 
     End Sub
 
@@ -257,7 +257,7 @@ Partial Class logins_yubikey
                     ' Any status other than 200 counts as a wrong password and writes no debug entry.
                     If httpResponse.StatusCode = HttpStatusCode.OK Then
 
-                        responseMessage = httpResponse.Content.ReadAsStringAsync().Result.ToString()
+                        responseMessage = httpResponse.Content.ReadAsStringAsync().Result
 
                         Select Case True
                             ' Select Case True takes the first case that holds. A reply with status=OK
@@ -472,7 +472,7 @@ Partial Class logins_yubikey
 
         ' Setup our configuration
         Dim APISecretKey As String = Authenticate.QueryYubiSecretKey(Session("UserID"))
-        Dim client_otp As String = YubiKeyPassword.text
+        Dim client_otp As String = YubiKeyPassword.Text
         Dim successful As Boolean = False
         Dim look_ahead_window_size As Integer = 0
         Dim current_counter As Integer = 0
