@@ -422,8 +422,6 @@ Partial Class logins_yubikey
         ' Fixed at six digits here, while the HOTP path reads its length from the session.
         Dim totp_length As Integer = 6 ' Can change this to eight if they want
         Dim successful As Boolean = False
-        Dim current_counter As Integer = 0
-        Dim current_drift As Integer = 0
         Dim TimeStepSeconds As Integer = 0
 
 
@@ -444,8 +442,6 @@ Partial Class logins_yubikey
 
         TimeStepSeconds = 60
 
-        ' This block of code is used to move the moving factor to before or after the current moving factor, depending on the client clock. 
-        Dim ModifiedTimeStep As Long = TimeStep - TimeStepSeconds - ClockDrift ' Need to take into account the clock drift what we stored in the config file, otherwise it makes life more difficult later
         ' The current time in UTC, shifted forward by ClockDrift seconds.
         Dim TimeBasedForToday As System.DateTime = Common.GetCurrentDateTime().ToUniversalTime.AddSeconds(ClockDrift) ' Convert to universal time (UTC), and account for clock drift that has been tracked for the user
         Dim TimeBasedMinusTimeStep As System.TimeSpan = System.TimeSpan.FromSeconds(TimeStep)
@@ -474,8 +470,6 @@ Partial Class logins_yubikey
         Dim APISecretKey As String = Authenticate.QueryYubiSecretKey(Session("UserID"))
         Dim client_otp As String = YubiKeyPassword.Text
         Dim successful As Boolean = False
-        Dim look_ahead_window_size As Integer = 0
-        Dim current_counter As Integer = 0
 
         ' Configure key and window size for HOTP
         Dim key As New OathNet.Key(APISecretKey)
@@ -547,8 +541,7 @@ Partial Class logins_yubikey
 
     Public Function CheckYubikeySecretKeyExists() As String
 
-        Dim SecretKey = Authenticate.QueryYubiSecretKey(Session("UserID"))
-        Return SecretKey
+        Return Authenticate.QueryYubiSecretKey(Session("UserID"))
 
     End Function
 
