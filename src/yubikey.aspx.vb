@@ -351,7 +351,7 @@ Partial Class logins_yubikey
         ' Each step i is passed as i * 60 seconds of drift. With a stored drift of 2 and a maximum
         ' of 3, i runs from 2 to 5 and shifts the clock by 120, 180, 240 and 300 seconds. A
         ' negative maximum runs no steps and the login fails.
-        For i = 0 + OriginalDrift To (MaxClockDrift + OriginalDrift) Step +1
+        For i = OriginalDrift To MaxClockDrift + OriginalDrift
 
             Dim res As Boolean = TOTPPasswordValid(TOTPTimeStep, i * 60)
             If res = True Then
@@ -448,7 +448,7 @@ Partial Class logins_yubikey
 
         ' This block of code is used to "advance" the moving factor of the validation if need be, so we get the correct OTP code to match against. 
         ' Have moved TimeStepSeconds by 15 seconds lower than the max, just to try an reduce the amount of processing on each calc
-        For i = 0 - TimeStepSeconds To +TimeStepSeconds Step +15
+        For i = -TimeStepSeconds To TimeStepSeconds Step 15
             successful = time_based_otp_generator.ValidateOtp(client_otp, TimeBasedForToday.AddSeconds(i), TimeBasedMinusTimeStep, TimeStep)
             If successful = True Then
                 Exit For
@@ -481,7 +481,7 @@ Partial Class logins_yubikey
         Dim server_otp As String = ""
         ' The range is inclusive: a counter of 5 with a window of 10 tries counters 5 through 15,
         ' eleven values in all.
-        For i As Integer = 0 + current_user_counter To hotp_look_ahead_window_size + current_user_counter Step +1
+        For i As Integer = current_user_counter To hotp_look_ahead_window_size + current_user_counter
             If successful = False Then ' Need this here so if we do reach an exact match in the value, we immediately exit and don't loop anymore
 
                 counter_based_otp_generator = New OathNet.CounterBasedOtpGenerator(key, hotp_length)
