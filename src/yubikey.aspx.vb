@@ -43,8 +43,8 @@ Partial Class logins_yubikey
 
             ' Set custom logon logo
             If Not Session("BackgroundFileName") Is Nothing AndAlso Session("BackgroundFileName") <> "" Then
-                Dim BackgroundFileName As String = "<style type=""text/css"">body { background: url('/images/logos/" & Session("BackgroundFileName") & "') no-repeat center center fixed; -webkit-background-size: cover; -moz-background-size: cover; -o-background-size: cover; background-size: cover; }</style>"
-                litHeadString &= BackgroundFileName
+                Dim BackgroundStyle As String = "<style type=""text/css"">body { background: url('/images/logos/" & Session("BackgroundFileName") & "') no-repeat center center fixed; -webkit-background-size: cover; -moz-background-size: cover; -o-background-size: cover; background-size: cover; }</style>"
+                litHeadString &= BackgroundStyle
             End If
 
             litHead.Text = litHeadString
